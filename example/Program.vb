@@ -2,10 +2,10 @@
 ' when the file does not exist yet, prints every log line, and runs the download as a host does.
 ' A line typed on standard input (Enter) aborts the run. Exit code 0 on Completed, 1 on Aborted.
 ' Usage: mono example.exe <database> <start date> [<date to delete stored history from> [<workers>]]
-Module Program
+Public Module Program
 
     Function Main(ByVal args As String()) As Integer
-        If Not File.Exists(args(0)) Then CreateDatabase(args(0))
+        If Not File.Exists(args(0)) AndAlso Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(args(0)))) Then CreateDatabase(args(0))
 
         Dim dl As New Downloader()
         dl.dbPath = args(0)

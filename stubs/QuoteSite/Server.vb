@@ -8,7 +8,7 @@
 '   split,<code>,<yyyy-MM-dd>,<ratio>
 ' The site's current date is the newest day in the file.
 ' Usage: mono QuoteSite.exe <port> <data file>
-Module Server
+Public Module Server
 
     Private Class Stock
         Public Fields As String()
