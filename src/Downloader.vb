@@ -294,7 +294,6 @@ Public Class Downloader
             Next
 
             If WaitYY() = False Then
-                RaiseEvent Aborted()
                 Exit Sub
             End If
 
@@ -422,7 +421,6 @@ Public Class Downloader
                 sReader.Close()
 
                 If WaitYY() = False Then
-                    RaiseEvent Aborted()
                     Exit Sub
                 End If
 

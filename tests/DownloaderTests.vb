@@ -127,12 +127,15 @@ Public Class DownloaderTests
     End Sub
 
     <Fact>
-    Public Sub AbortStopsTheRun()
+    Public Sub AbortStopsTheRunAndRaisesAbortedOnce()
         Data(Stock("998407", 5, 0), Stock("1301", 5, 0))
+        ' While the quotes are fetched, a free worker slot is waited for.
         Run(D(10), threads:=2, abortOn:="1301～1350")
-        Assert.Equal(0, completed)
-        Assert.NotEqual(0, aborted)
+        Assert.Equal({0, 1}, {completed, aborted})
         Assert.DoesNotContain(log, Function(l) l.StartsWith("直近立会日"))
+        ' In the last worker, the end of the run is waited for.
+        Run(D(10), threads:=2, abortOn:="現在値情報コピー(コード: 998407")
+        Assert.Equal({0, 1}, {completed, aborted})
     End Sub
 
     <Fact>
@@ -147,8 +150,7 @@ Public Class DownloaderTests
         Data(Stock("998407", 5, 0))
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:1")
         Run(D(10))
-        Assert.Equal(0, completed)
-        Assert.NotEqual(0, aborted)
+        Assert.Equal({0, 1}, {completed, aborted})
         Assert.Equal({"[1] リトライ1回目", "[1] リトライ2回目", "[1] リトライ回数オーバ"}, log.Where(Function(l) l.Contains("リトライ")))
     End Sub
 
