@@ -77,11 +77,8 @@ Namespace System.Data.OleDb
         Private Function Make() As SqliteCommand
             Dim c As New SqliteCommand(CommandText, conn.Db)
             For Each p In Parameters.List
-                If TypeOf p.Value Is Date Then
-                    c.Parameters.Add(New SqliteParameter With {.Value = CDate(p.Value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)})
-                Else
-                    c.Parameters.Add(New SqliteParameter With {.Value = p.Value})
-                End If
+                Dim v = If(TypeOf p.Value Is Date, CDate(p.Value).ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture), p.Value)
+                c.Parameters.Add(New SqliteParameter With {.Value = v})
             Next
             Return c
         End Function
