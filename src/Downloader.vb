@@ -34,7 +34,7 @@ Public Class Downloader
     Public dbPath As String
     ''' <summary>
     ''' Set by Abort, by any worker after retries run out or an exception, and by the database size
-    ''' check. GetHTML, GetTimeSeriesInfo and WaitXX poll it.
+    ''' check. GetHTML, GetTimeSeriesInfo and WaitForFreeSlot poll it.
     ''' </summary>
     Private aborting As Boolean = False
 
@@ -156,8 +156,8 @@ Public Class Downloader
     ''' no slot is still running, then raises Aborted and returns -1, so no worker still uses conn
     ''' when the caller returns.
     ''' </summary>
-    Public Function WaitXX() As Integer
-        Dim i As Integer, once As Boolean
+    Public Function WaitForFreeSlot() As Integer
+        Dim i As Integer, allDone As Boolean
         Do
             If aborting Then Exit Do
 
@@ -171,15 +171,15 @@ Public Class Downloader
         Loop
 
         Do
-            once = True
+            allDone = True
             For i = 0 To numOfThreads - 1
                 If arArray(i) IsNot Nothing AndAlso arArray(i).IsCompleted = False Then
-                    once = False
+                    allDone = False
                 End If
             Next
 
             Thread.Sleep(10)
-        Loop Until once = True
+        Loop Until allDone = True
 
         RaiseEvent Aborted()
         Return -1
@@ -189,19 +189,19 @@ Public Class Downloader
     ''' Waits until every started worker has finished. Returns False and raises Aborted only if the
     ''' aborting flag is set at that point.
     ''' </summary>
-    Public Function WaitYY() As Boolean
-        Dim i As Integer, once As Boolean
+    Public Function WaitForAllWorkers() As Boolean
+        Dim i As Integer, allDone As Boolean
 
         Do
-            once = True
+            allDone = True
             For i = 0 To numOfThreads - 1
                 If arArray(i) IsNot Nothing AndAlso arArray(i).IsCompleted = False Then
-                    once = False
+                    allDone = False
                 End If
             Next
 
             Thread.Sleep(10)
-        Loop Until once = True
+        Loop Until allDone = True
 
         If aborting Then
             RaiseEvent Aborted()
@@ -283,7 +283,7 @@ Public Class Downloader
                     Next
                 End If
 
-                j = WaitXX()
+                j = WaitForFreeSlot()
                 If j < 0 Then
                     Exit Sub
                 End If
@@ -293,12 +293,12 @@ Public Class Downloader
                 arArray(j) = dlgtGDI.BeginInvoke(listOfCodes, startDate, j + 1, Nothing, Nothing)
             Next
 
-            If WaitYY() = False Then
+            If WaitForAllWorkers() = False Then
                 Exit Sub
             End If
 
-            ' Must run after WaitYY so batch 0 has written the index row. ExecuteScalar returns
-            ' Nothing when the row does not exist.
+            ' Must run after WaitForAllWorkers so batch 0 has written the index row. ExecuteScalar
+            ' returns Nothing when the row does not exist.
             cmd = New OleDbCommand("select 日付 from 銘柄 where コード=?", conn)
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("code", NIKKEI_AVE)
@@ -386,13 +386,13 @@ Public Class Downloader
 
                     fInfo.Refresh()
                     ' Jet database files cannot grow past 2 GB. Setting aborting here makes the
-                    ' following WaitXX drain the workers and return -1.
+                    ' following WaitForFreeSlot drain the workers and return -1.
                     If (fInfo.Length > 2000000000) Then
                         aborting = True
                         RaiseEvent LogAdded("DBファイルのサイズが2GBを超過しました。最適化後、再度収集を実行してください")
                     End If
 
-                    i = WaitXX()
+                    i = WaitForFreeSlot()
                     If i < 0 Then
                         Exit Sub
                     End If
@@ -420,7 +420,7 @@ Public Class Downloader
 
                 sReader.Close()
 
-                If WaitYY() = False Then
+                If WaitForAllWorkers() = False Then
                     Exit Sub
                 End If
 
