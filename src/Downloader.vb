@@ -218,8 +218,8 @@ Public Class Downloader
     ''' </summary>
     Public Sub BeginDiffDownload(ByVal startDate As Date, ByVal deleteStartDate As Date)
         Dim i As Integer, j As Integer
-        Dim PBadd As Integer
-        Dim dt1 As Date, dt2 As Date, dt3 As Date, dt5 As Date, latestDate As Object, dataStartDate1 As Date
+        Dim codeNumber As Integer
+        Dim lastStoredDate As Date, latestTradingDate As Date, endDate As Date, previousTradingDate As Date, latestDate As Object, dataStartDate As Date
         Dim listOfCodes As List(Of String)
         Dim dlgtGDI As GetDetailInfoDelegate
         Dim dlgtGTSI As GetTimeSeriesInfoDelegate
@@ -276,10 +276,10 @@ Public Class Downloader
                     listOfCodes.Add(NIKKEI_AVE)
                 Else
                     For j = 0 To 49
-                        PBadd = 1301 + ((i - 1) * 50) + j
-                        If PBadd > 9999 Then Exit For
+                        codeNumber = 1301 + ((i - 1) * 50) + j
+                        If codeNumber > 9999 Then Exit For
                         ' The Integer is converted to its decimal string on Add.
-                        listOfCodes.Add(PBadd)
+                        listOfCodes.Add(codeNumber)
                     Next
                 End If
 
@@ -306,48 +306,48 @@ Public Class Downloader
             If latestDate Is Nothing Then
                 Throw New Exception("直近立会日が算出できませんでした")
             End If
-            dt2 = latestDate
+            latestTradingDate = latestDate
             ' History is fetched only up to the day before the latest trading day. The latest day
             ' itself comes from the current quote row through latestInfo.
-            dt5 = dt2.AddDays(-1)
+            previousTradingDate = latestTradingDate.AddDays(-1)
 
-            RaiseEvent LogAdded("直近立会日: " & dt2.ToShortDateString)
+            RaiseEvent LogAdded("直近立会日: " & latestTradingDate.ToShortDateString)
 
             'DBに登録済みであればその日を、無ければstartDate
-            dt1 = Nothing
+            lastStoredDate = Nothing
             ' max() over no rows yields DBNull, not Nothing, so the IsDBNull checks below are the
             ' empty case.
             cmd.CommandText = "select max(日付) from 日足 where コード=? and 日付<=?"
             cmd.Parameters.Clear()
             cmd.Parameters.Add("code", OleDbType.VarChar, 16).Value = NIKKEI_AVE
-            cmd.Parameters.Add("date", OleDbType.Date).Value = dt2
+            cmd.Parameters.Add("date", OleDbType.Date).Value = latestTradingDate
             cmd.Prepare()
             latestDate = cmd.ExecuteScalar()
             If IsDBNull(latestDate) Then
-                dataStartDate1 = startDate
+                dataStartDate = startDate
             Else
-                dt1 = latestDate
-                dataStartDate1 = dt1.AddDays(1)
+                lastStoredDate = latestDate
+                dataStartDate = lastStoredDate.AddDays(1)
             End If
 
             ' Index history is brought up to date synchronously first. The max query below then
-            ' lands on a real trading day, e.g. latest day Monday → dt5 Sunday → stored max
-            ' Friday.
-            If dataStartDate1 <= dt5 Then
-                If GetTimeSeriesInfo(NIKKEI_AVE, dataStartDate1, dt5) = False Then
+            ' lands on a real trading day, e.g. latest day Monday → previousTradingDate Sunday →
+            ' stored max Friday.
+            If dataStartDate <= previousTradingDate Then
+                If GetTimeSeriesInfo(NIKKEI_AVE, dataStartDate, previousTradingDate) = False Then
                     RaiseEvent Aborted()
                     Exit Sub
                 End If
             End If
 
-            cmd.Parameters("date").Value = dt5
+            cmd.Parameters("date").Value = previousTradingDate
             latestDate = cmd.ExecuteScalar()
             If IsDBNull(latestDate) Then
                 Throw New Exception("前立会日が算出できませんでした")
             End If
-            dt5 = latestDate
+            previousTradingDate = latestDate
 
-            RaiseEvent LogAdded("前立会日: " & dt5.ToShortDateString)
+            RaiseEvent LogAdded("前立会日: " & previousTradingDate.ToShortDateString)
 
             '銘柄コードが取得できたら(最新)日足を取得してDBへ登録
             Dim sconn As New OleDbConnection
@@ -368,21 +368,21 @@ Public Class Downloader
                     ' cmd runs on conn, which workers use at the same time.
                     SyncLock conn
                         cmd.Parameters("code").Value = code
-                        cmd.Parameters("date").Value = dt5
+                        cmd.Parameters("date").Value = previousTradingDate
                         reco = cmd.ExecuteScalar
                     End SyncLock
 
                     If IsDBNull(reco) = False Then
-                        dt1 = reco
-                        dataStartDate1 = dt1.AddDays(1)
+                        lastStoredDate = reco
+                        dataStartDate = lastStoredDate.AddDays(1)
                     Else
-                        dataStartDate1 = startDate
+                        dataStartDate = startDate
                     End If
 
-                    dt3 = sReader("日付")
+                    endDate = sReader("日付")
                     ' History for a code ends at its own quote date, but never later than the
                     ' previous trading day.
-                    If dt3 > dt5 Then dt3 = dt5
+                    If endDate > previousTradingDate Then endDate = previousTradingDate
 
                     fInfo.Refresh()
                     ' Jet database files cannot grow past 2 GB. Setting aborting here makes the
@@ -405,16 +405,16 @@ Public Class Downloader
                     ' The stored quote is passed on as the latest daily row only when it has a
                     ' positive close dated on the latest trading day. Otherwise only history is
                     ' fetched.
-                    If latestInfo.valend > 0 And latestInfo.dataDate = dt2 Then
+                    If latestInfo.valend > 0 And latestInfo.dataDate = latestTradingDate Then
                         latestInfo.valstart = sReader("始値")
                         latestInfo.valhigh = sReader("高値")
                         latestInfo.vallow = sReader("安値")
                         latestInfo.sell = sReader("出来高")
                         latestInfo.divide = sReader("調整係数")
 
-                        arArray(i) = dlgtGTSI.BeginInvoke(code, dataStartDate1, dt3, latestInfo, fullcode, i + 1, Nothing, Nothing)
+                        arArray(i) = dlgtGTSI.BeginInvoke(code, dataStartDate, endDate, latestInfo, fullcode, i + 1, Nothing, Nothing)
                     Else
-                        arArray(i) = dlgtGTSI.BeginInvoke(code, dataStartDate1, dt3, Nothing, fullcode, i + 1, Nothing, Nothing)
+                        arArray(i) = dlgtGTSI.BeginInvoke(code, dataStartDate, endDate, Nothing, fullcode, i + 1, Nothing, Nothing)
                     End If
                 End While
 
