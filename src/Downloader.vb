@@ -478,7 +478,7 @@ Public Class Downloader
     ''' the order of the fields on the page.
     ''' </summary>
     Private Function GetDetailInfo(ByVal codeList As List(Of String), ByVal startDate As Date, Optional ByVal threadNo As Integer = Nothing) As Boolean
-        'STEP6 現在値情報(現在値、板寄せ、日付、出来高、終値、始値、高値、安値、単元株数、分割)の取得
+        '現在値情報(現在値、板寄せ、日付、出来高、終値、始値、高値、安値、単元株数、分割)の取得
         Dim URL As String, code As String = ""
         URL = "http://quote.yahoo.co.jp/q?"
         For Each code In codeList
@@ -508,16 +508,15 @@ Public Class Downloader
 
                 ' The page's current date. It stands in for "today" when a quote shows only a
                 ' time, and lets dates without a year be placed.
-                Dim dt4 As Date = CDate(str).Date
-                Dim bo As Boolean, code2 As String, market As String, name As String
-                Dim dt3 As Date, valstart As Integer, valhigh As Integer, vallow As Integer
+                Dim pageDate As Date = CDate(str).Date
+                Dim code2 As String, market As String, name As String
+                Dim quoteDate As Date, valstart As Integer, valhigh As Integer, vallow As Integer
                 Dim valend As Integer, sell As Integer, unit As Integer, divide As Double
                 Dim fullcode As String
                 Do
                     '銘柄名を取得
                     name = ""
-                    bo = Search(name, index, buf, "&nbsp;<b>", "<")
-                    If bo = False Then Exit Do
+                    If Search(name, index, buf, "&nbsp;<b>", "<") = False Then Exit Do
 
                     '市場を取得
                     market = ""
@@ -531,20 +530,20 @@ Public Class Downloader
                     End If
 
                     '現在値日時を取得
-                    dt3 = Nothing
+                    quoteDate = Nothing
                     If Search(str, index, buf, "取引値<br>", "<") = False Then
                         Throw New Exception("取引値日時を取得できません(コード: " & code2 & ")")
                     End If
                     ' A value containing ":" is a time of day, so the quote is from today. "---"
-                    ' means no trade, and dt3 stays Date.MinValue.
+                    ' means no trade, and quoteDate stays Date.MinValue.
                     If str.IndexOf(":") < 0 Then
                         If str.IndexOf("---") < 0 Then
-                            dt3 = CDate(str)
+                            quoteDate = CDate(str)
                             'データの年度が繰り上がっているかどうか
-                            If dt3 > dt4 Then dt3 = dt3.AddYears(-1)
+                            If quoteDate > pageDate Then quoteDate = quoteDate.AddYears(-1)
                         End If
                     Else
-                        dt3 = dt4
+                        quoteDate = pageDate
                     End If
 
                     '現在値を取得
@@ -621,17 +620,17 @@ Public Class Downloader
                             str = "</b" & str
 
                             'データの日付から調整係数を取得
-                            Dim calc As String, ti As Integer, lastDate2 As Date
+                            Dim calc As String, ti As Integer, splitDate As Date
                             ti = 0
                             Do
                                 calc = ""
                                 If Search(calc, ti, str, "</b>", "<b>") = False Then Exit Do
                                 calc = calc.Replace(",", "").Replace("<br>", "")
 
-                                lastDate2 = CDate(calc)
+                                splitDate = CDate(calc)
                                 ' Only a split dated on the quote date sets divide. divide = 1 /
                                 ' ratio, e.g. ratio 2 → 0.5. A value of 0 means no split.
-                                If dt3 = lastDate2 Then
+                                If quoteDate = splitDate Then
                                     If Search(calc, ti, str, ":", "]") = False Then
                                         Throw New Exception("分割比を取得できません(コード: " & code2 & ")")
                                     Else
@@ -659,7 +658,7 @@ Public Class Downloader
                                 .Item("market").Value = market
                                 .Item("fullcode").Value = fullcode
                                 .Item("unit").Value = unit
-                                .Item("date").Value = dt3
+                                .Item("date").Value = quoteDate
                                 .Item("valstart").Value = valstart
                                 .Item("valhigh").Value = valhigh
                                 .Item("vallow").Value = vallow
@@ -675,7 +674,7 @@ Public Class Downloader
                                 .Item("market").Value = market
                                 .Item("fullcode").Value = fullcode
                                 .Item("unit").Value = unit
-                                .Item("date").Value = dt3
+                                .Item("date").Value = quoteDate
                                 .Item("valstart").Value = valstart
                                 .Item("valhigh").Value = valhigh
                                 .Item("vallow").Value = vallow
