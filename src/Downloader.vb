@@ -446,9 +446,9 @@ Public Class Downloader
     ''' returns False if an abort arrived during a successful download.
     ''' </summary>
     Private Function GetHTML(ByRef buf As String, ByVal URL As String, ByVal threadNo As Integer) As Boolean
-        Dim ia As Integer
+        Dim attempt As Integer
 
-        For ia = 0 To retryMax - 1
+        For attempt = 0 To retryMax - 1
             Try
                 Dim wc As New WebClient
                 buf = Encoding.GetEncoding("euc-jp").GetString(wc.DownloadData(URL))
@@ -461,7 +461,7 @@ Public Class Downloader
 
             Thread.Sleep(1000)
 
-            RaiseEvent LogAdded("[" & threadNo & "] リトライ" & ia + 1 & "回目")
+            RaiseEvent LogAdded("[" & threadNo & "] リトライ" & attempt + 1 & "回目")
         Next
 
         RaiseEvent LogAdded("[" & threadNo & "] リトライ回数オーバ")
@@ -731,20 +731,20 @@ Public Class Downloader
                 If fullcode Is Nothing Then fullcode = code
 
                 '重複日が無いよう、スタート日を取得日のgetEndDate+1日とする
-                Dim baseURL As String, pageIndex As Integer
+                Dim baseURL As String, rowOffset As Integer
                 ' The URL ends with "&y=" so the row offset can be appended for each page: 0, 50,
                 ' 100 and so on.
                 baseURL = "http://table.yahoo.co.jp/t?c=" & startDate.Year & "&a=" & startDate.Month & "&b=" & startDate.Day & _
                                                       "&f=" & endDate.Year & "&d=" & endDate.Month & "&e=" & endDate.Day & "&s=" & fullcode & "&y="
 
-                pageIndex = 0 : Dim str As String
+                rowOffset = 0 : Dim str As String
                 str = ""
 
                 RaiseEvent LogAdded("[" & threadNo & "] 時系列情報取得(コード: " & fullcode & ", 期間: " & startDate.ToShortDateString & "～" & endDate.ToShortDateString & ")")
 
                 Dim list = New List(Of TimeSeriesInfo), infoi As TimeSeriesInfo, index As Integer, ix As Integer, rowIndex As Integer
                 Do
-                    If GetHTML(str, baseURL & pageIndex, threadNo) = False Then
+                    If GetHTML(str, baseURL & rowOffset, threadNo) = False Then
                         Return False
                     End If
 
@@ -798,7 +798,7 @@ Public Class Downloader
                     ' An empty first page must carry the no-data message, which ends the fetch
                     ' with nothing stored. An empty later page is an error.
                     If list.Count = 0 Then
-                        If pageIndex > 0 Then Throw New Exception("2ページ目以降の要求でデータがありません")
+                        If rowOffset > 0 Then Throw New Exception("2ページ目以降の要求でデータがありません")
                         If (str.IndexOf("データはありません") >= 0) Then
                             Exit Do
                         Else
@@ -839,11 +839,11 @@ Public Class Downloader
                     ' No "next" link means this was the last page.
                     If Search(buf, index, str, ">次の", "<") = False Then Exit Do
 
-                    pageIndex += 50
+                    rowOffset += 50
 
                     ' Every page except the last must have exactly 50 rows. After two pages the
                     ' list must hold 100.
-                    If list.Count <> pageIndex Then
+                    If list.Count <> rowOffset Then
                         Throw New Exception("データ数が合致しません")
                     End If
                 Loop
